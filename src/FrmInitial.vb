@@ -14,7 +14,7 @@ Public Class FrmInitial
     Public ReadOnly PATH_ARCHIVE_MD5 As String = Application.StartupPath & "\" & ARCHIVE_MD5
     Public ReadOnly PATH_ARCHIVE_EXE As String = Application.StartupPath & "\" & ARCHIVE_EXE
 
-    Public ReadOnly WEB_URL As String = "http://203.0.113.10/AG/"
+    Public ReadOnly WEB_URL As String = If(Environment.GetEnvironmentVariable("WEB_URL"), "http://203.0.113.10/AG/")
 
     Public Structure FileHash
         Public Filename As String

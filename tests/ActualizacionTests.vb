@@ -8,6 +8,7 @@ Public Class ActualizacionTests
     Private ReadOnly Instalacion As String = Path.Combine(Raiz, "instalacion")
     Private ReadOnly Servidor As Process
     Private ReadOnly Puerto As Integer
+    Private ReadOnly Pedidos As New Text.StringBuilder
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(AG, "Datos"))
@@ -20,7 +21,16 @@ Public Class ActualizacionTests
         escucha.Start()
         Puerto = CType(escucha.LocalEndpoint, Net.IPEndPoint).Port
         escucha.Stop()
-        Servidor = Process.Start(New ProcessStartInfo("python3", $"-m http.server {Puerto} --bind 127.0.0.1 --directory ""{Path.Combine(Raiz, "www")}""") With {.UseShellExecute = False})
+        Servidor = Process.Start(New ProcessStartInfo("python3", $"-m http.server {Puerto} --bind 127.0.0.1 --directory ""{Path.Combine(Raiz, "www")}""") With {.UseShellExecute = False, .RedirectStandardError = True})
+        AddHandler Servidor.ErrorDataReceived, Sub(origen, e)
+                                                   SyncLock Pedidos
+                                                       Pedidos.AppendLine(e.Data)
+                                                   End SyncLock
+                                               End Sub
+        Servidor.BeginErrorReadLine()
+        File.WriteAllText(Path.Combine(AG, "Datos", "Opciones.ini"), "Sonido=1")
+        File.WriteAllText(Path.Combine(AG, "Leeme.txt"), "Hola")
+        File.Copy(Path.Combine(salida, "Dorteto Game.exe"), Path.Combine(AG, "Dorteto Game.exe"))
         For intento = 1 To 100
             Try
                 Using cliente As New Net.Sockets.TcpClient("127.0.0.1", Puerto)
@@ -42,17 +52,16 @@ Public Class ActualizacionTests
         Return Path.Combine(carpeta, ruta.Replace("\"c, Path.DirectorySeparatorChar))
     End Function
 
-    Private Function Publicar(version As String, ParamArray rutas() As String) As String()
-        Dim lineas As New List(Of String)
+    Private Function Linea(ruta As String) As String
         Using md5 = Security.Cryptography.MD5.Create()
-            For Each ruta In rutas
-                lineas.Add(ruta & "|" & BitConverter.ToString(md5.ComputeHash(File.ReadAllBytes(Local(AG, ruta)))).Replace("-", "").ToLower())
-            Next
+            Return ruta & "|" & BitConverter.ToString(md5.ComputeHash(File.ReadAllBytes(Local(AG, ruta)))).Replace("-", "").ToLower()
         End Using
+    End Function
+
+    Private Sub Publicar(version As String, ParamArray lineas() As String)
         File.WriteAllLines(Path.Combine(AG, "DG.txt"), lineas)
         File.WriteAllText(Path.Combine(AG, "versiondg.txt"), version)
-        Return lineas.ToArray()
-    End Function
+    End Sub
 
     ' Corre Update.exe como lo corre el usuario y espera a que termine y arranque el juego.
     Private Sub Actualizar()
@@ -68,13 +77,14 @@ Public Class ActualizacionTests
         Next
     End Sub
 
+    ' Una ruta que sale de la instalacion, un archivo que el servidor no tiene y una linea sin "|"
+    ' no impiden que lleguen los demas.
     <Fact>
     Public Sub DescargaLosArchivosEscribeDGyArrancaElJuego()
-        File.WriteAllText(Path.Combine(AG, "Datos", "Opciones.ini"), "Sonido=1")
-        File.WriteAllText(Path.Combine(AG, "Leeme.txt"), "Hola")
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Dorteto Game.exe"), Path.Combine(AG, "Dorteto Game.exe"))
+        File.WriteAllText(Path.Combine(Raiz, "www", "fuera.txt"), "Fuera")
         Dim archivos() As String = {"Datos\Opciones.ini", "Leeme.txt", "Dorteto Game.exe"}
-        Dim lineas() As String = Publicar("7", archivos)
+        Dim lineas() As String = archivos.Select(AddressOf Linea).Concat({Linea("..\fuera.txt"), "Falta.txt|0123"}).ToArray()
+        Publicar("7", lineas.Concat({"Sin separador"}).ToArray())
 
         Actualizar()
 
@@ -84,5 +94,26 @@ Public Class ActualizacionTests
         Assert.Equal(lineas, File.ReadAllLines(Path.Combine(Instalacion, "DG.txt")))
         Assert.Equal("7", File.ReadAllText(Path.Combine(Instalacion, "versiondg.txt")))
         Assert.True(File.Exists(Path.Combine(Instalacion, "game.log")), "el juego no arranco")
+        Assert.False(File.Exists(Path.Combine(Raiz, "fuera.txt")))
+        Dim errores As String = File.ReadAllText(Path.Combine(Instalacion, "Errores.ini"))
+        Assert.Contains("Ruta no valida ..\fuera.txt", errores)
+        Assert.Contains($"http://127.0.0.1:{Puerto}/AG/Falta.txt", errores)
+    End Sub
+
+    <Fact>
+    Public Sub VuelveABajarElJuegoQueFaltaYNadaMas()
+        Dim lineas() As String = {Linea("Datos\Opciones.ini"), Linea("Leeme.txt"), Linea("Dorteto Game.exe")}
+        Publicar("7", lineas)
+        File.WriteAllLines(Path.Combine(Instalacion, "DG.txt"), lineas)
+
+        Actualizar()
+
+        Assert.Equal(File.ReadAllBytes(Path.Combine(AG, "Dorteto Game.exe")), File.ReadAllBytes(Path.Combine(Instalacion, "Dorteto Game.exe")))
+        Assert.True(File.Exists(Path.Combine(Instalacion, "game.log")), "el juego no arranco")
+        SyncLock Pedidos
+            Assert.Contains("Dorteto%20Game.exe", Pedidos.ToString())
+            Assert.DoesNotContain("Leeme.txt", Pedidos.ToString())
+            Assert.DoesNotContain("Opciones.ini", Pedidos.ToString())
+        End SyncLock
     End Sub
 End Class

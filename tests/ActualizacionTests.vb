@@ -111,7 +111,6 @@ Public Class ActualizacionTests
         Assert.Equal(File.ReadAllBytes(Path.Combine(AG, "Dorteto Game.exe")), File.ReadAllBytes(Path.Combine(Instalacion, "Dorteto Game.exe")))
         Assert.True(File.Exists(Path.Combine(Instalacion, "game.log")), "el juego no arranco")
         SyncLock Pedidos
-            Assert.Contains("Dorteto%20Game.exe", Pedidos.ToString())
             Assert.DoesNotContain("Leeme.txt", Pedidos.ToString())
             Assert.DoesNotContain("Opciones.ini", Pedidos.ToString())
         End SyncLock

@@ -42,8 +42,8 @@ Public Class FrmInitial
                 Else
                     Downloading = True
                     DownloadingExito = False
-                    lblPatch.Text = "Error descarga " + e.UserState
-                    Log("OnDownloadComplete:: " + e.Error.ToString() + " in " + e.UserState, PATCH_ARCHIVE_LOG_ERROR)
+                    lblPatch.Text = "Error descarga " + TEMP_ARCHIVE
+                    Log("OnDownloadComplete:: " + e.Error.ToString() + " in " + TEMP_ARCHIVE, PATCH_ARCHIVE_LOG_ERROR)
                 End If
             End Using
         Catch ex As Exception
@@ -161,7 +161,7 @@ Public Class FrmInitial
                 While Not Downloading
                     Application.DoEvents()
                 End While
-                If DownloadingExito Then
+                If DownloadingExito AndAlso Check_Archive_MD5(Application.StartupPath & "\" & item.Filename, item.MD5) Then
                     Dim str_linea As String = item.Filename & "|" & item.MD5
                     UpdateOrAddMD5(md5List, item.Filename, str_linea)
                 End If
@@ -176,9 +176,10 @@ Public Class FrmInitial
                 While Not Downloading
                     Application.DoEvents()
                 End While
+                If DownloadingExito Then Check_Archive_MD5(PATH_ARCHIVE_EXE, serverMD5List.Find(Function(item) item.Filename = ARCHIVE_EXE).MD5)
             End If
 
-            Dim updatedMD5Data() As String = serverMD5List.Select(Function(item) item.Filename & "|" & item.MD5).ToArray()
+            Dim updatedMD5Data() As String = md5List.ToArray()
             File.WriteAllLines(Application.StartupPath & "\" & AG_PATH_MD5, updatedMD5Data)
             File.WriteAllText(Application.StartupPath & WEB_DG_VERSION, VersionDG_Web)
             Call Shell(PATH_ARCHIVE_EXE, vbNormalFocus)
@@ -212,6 +213,17 @@ Public Class FrmInitial
         Return True
     End Function
 
+    ' Borra el archivo descargado si su MD5 no es el de la lista del servidor.
+    Function Check_Archive_MD5(FilePath As String, MD5 As String) As Boolean
+        Using oMD5 As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create(), oData As Stream = File.OpenRead(FilePath)
+            Check_Archive_MD5 = BitConverter.ToString(oMD5.ComputeHash(oData)).Replace("-", "").Equals(MD5, StringComparison.OrdinalIgnoreCase)
+        End Using
+        If Not Check_Archive_MD5 Then
+            Log("Check_Archive_MD5:: MD5 no valido " + FilePath, PATCH_ARCHIVE_LOG_ERROR)
+            File.Delete(FilePath)
+        End If
+    End Function
+
     Public Sub Save_Archive_Text(FilePath As String, Text As String)
         Using sw As IO.StreamWriter = IO.File.CreateText(FilePath)
             sw.WriteLine(Text)
@@ -235,10 +247,11 @@ Public Class FrmInitial
                 oData = downloadTask.Result
                 Return New StreamReader(oData).ReadToEnd()
             Else
+                downloadTask.ContinueWith(Sub(t) If t.Status = TaskStatus.RanToCompletion Then t.Result.Dispose())
                 Return String.Empty
             End If
         Catch ex As Exception
-            Return ex.Message
+            Return String.Empty
         Finally
             oClient.Dispose()
             If oData IsNot Nothing Then

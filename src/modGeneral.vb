@@ -19,7 +19,7 @@ Module modGeneral
     Public ReadOnly EXODO_PATH_MD5 As String = "MD5Classic.txt"
     Public ReadOnly PVP_PATH As String = Application.StartupPath & "\AO\"
     Public ReadOnly PVP_PATH_MD5 As String = "MD5.txt"
-    Public ReadOnly RUN_PATH As String = Application.StartupPath & "run.ini"
+    Public ReadOnly RUN_PATH As String = Application.StartupPath & "\run.ini"
     Public STATUS_TDS As Byte
     Public STATUS_BATLE As Byte
     Public WEB_CHANGELOG_TEXT As String

@@ -91,7 +91,8 @@ Public Class ActualizacionTests
         For Each ruta In archivos
             Assert.Equal(File.ReadAllBytes(Local(AG, ruta)), File.ReadAllBytes(Local(Instalacion, ruta)))
         Next
-        Assert.Equal(lineas, File.ReadAllLines(Path.Combine(Instalacion, "DG.txt")))
+        ' La linea vacia es la del DG.txt que UpdateLauncher crea; lo que no llego no queda como al dia.
+        Assert.Equal({""}.Concat(archivos.Select(AddressOf Linea)), File.ReadAllLines(Path.Combine(Instalacion, "DG.txt")))
         Assert.Equal("7", File.ReadAllText(Path.Combine(Instalacion, "versiondg.txt")))
         Assert.True(File.Exists(Path.Combine(Instalacion, "game.log")), "el juego no arranco")
         Assert.False(File.Exists(Path.Combine(Raiz, "fuera.txt")))
@@ -114,5 +115,17 @@ Public Class ActualizacionTests
             Assert.DoesNotContain("Leeme.txt", Pedidos.ToString())
             Assert.DoesNotContain("Opciones.ini", Pedidos.ToString())
         End SyncLock
+    End Sub
+
+    ' Un juego que no coincide con el MD5 de la lista se borra, tanto al actualizarlo como al bajarlo de nuevo.
+    <Fact>
+    Public Sub NoArrancaUnJuegoQueNoCoincideConSuMD5()
+        Publicar("7", Linea("Leeme.txt"), "Dorteto Game.exe|00000000000000000000000000000000")
+
+        Actualizar()
+
+        Assert.False(File.Exists(Path.Combine(Instalacion, "Dorteto Game.exe")))
+        Assert.False(File.Exists(Path.Combine(Instalacion, "game.log")), "arranco un juego que no coincide con su MD5")
+        Assert.Equal({"", Linea("Leeme.txt")}, File.ReadAllLines(Path.Combine(Instalacion, "DG.txt")))
     End Sub
 End Class

@@ -10,7 +10,7 @@ Public Class FrmInitial
 
     Public ReadOnly ARCHIVE_MD5 As String = "DG.txt"
     Public ReadOnly ARCHIVE_EXE As String = "Dorteto Game.exe"
-    Public ReadOnly PATCH_ARCHIVE_LOG_ERROR As String = Application.StartupPath & "\Errores.ini"
+    Public ReadOnly PATH_ARCHIVE_LOG_ERROR As String = Application.StartupPath & "\Errores.ini"
     Public ReadOnly PATH_ARCHIVE_MD5 As String = Application.StartupPath & "\" & ARCHIVE_MD5
     Public ReadOnly PATH_ARCHIVE_EXE As String = Application.StartupPath & "\" & ARCHIVE_EXE
 
@@ -43,11 +43,11 @@ Public Class FrmInitial
                     Downloading = True
                     DownloadingExito = False
                     lblPatch.Text = "Error descarga " + TEMP_ARCHIVE
-                    Log("OnDownloadComplete:: " + e.Error.ToString() + " in " + TEMP_ARCHIVE, PATCH_ARCHIVE_LOG_ERROR)
+                    Log("OnDownloadComplete:: " + e.Error.ToString() + " in " + TEMP_ARCHIVE, PATH_ARCHIVE_LOG_ERROR)
                 End If
             End Using
         Catch ex As Exception
-            Log("OnDownloadComplete:: " & e.Error.ToString(), PATCH_ARCHIVE_LOG_ERROR)
+            Log("OnDownloadComplete:: " & e.Error.ToString(), PATH_ARCHIVE_LOG_ERROR)
         End Try
     End Sub
 
@@ -148,7 +148,7 @@ Public Class FrmInitial
             ' Descarga los archivos que no están en nuestro archivo md5.txt
             For Each item In filesToUpdate
                 If Not IsInsideStartupPath(item.Filename) Then
-                    Log("UpdateLauncher:: Ruta no valida " + item.Filename, PATCH_ARCHIVE_LOG_ERROR)
+                    Log("UpdateLauncher:: Ruta no valida " + item.Filename, PATH_ARCHIVE_LOG_ERROR)
                     Continue For
                 End If
                 Dim folderPath As String = item.Filename.Substring(0, item.Filename.Length - Len(Mid(item.Filename, InStrRev(item.Filename, "\", -1) + 1)))
@@ -184,7 +184,7 @@ Public Class FrmInitial
             File.WriteAllText(Application.StartupPath & WEB_DG_VERSION, VersionDG_Web)
             Call Shell(PATH_ARCHIVE_EXE, vbNormalFocus)
         Catch ex As IOException
-            Log("Initial_Server:: " & ex.Message, PATCH_ARCHIVE_LOG_ERROR)
+            Log("Initial_Server:: " & ex.Message, PATH_ARCHIVE_LOG_ERROR)
         End Try
     End Sub
 
@@ -219,7 +219,7 @@ Public Class FrmInitial
             Check_Archive_MD5 = BitConverter.ToString(oMD5.ComputeHash(oData)).Replace("-", "").Equals(MD5, StringComparison.OrdinalIgnoreCase)
         End Using
         If Not Check_Archive_MD5 Then
-            Log("Check_Archive_MD5:: MD5 no valido " + FilePath, PATCH_ARCHIVE_LOG_ERROR)
+            Log("Check_Archive_MD5:: MD5 no valido " + FilePath, PATH_ARCHIVE_LOG_ERROR)
             File.Delete(FilePath)
         End If
     End Function
@@ -304,7 +304,7 @@ Public Class FrmInitial
             AddHandler webClient.DownloadFileCompleted, AddressOf OnDownloadComplete
             Await webClient.DownloadFileTaskAsync(New Uri(Url), FilePath)
         Catch
-            Log("File_Download:: Url:" + Url + " in path " + FilePath, PATCH_ARCHIVE_LOG_ERROR)
+            Log("File_Download:: Url:" + Url + " in path " + FilePath, PATH_ARCHIVE_LOG_ERROR)
         End Try
     End Sub
 

@@ -53,9 +53,8 @@ Public Class FrmInitial
 
     Private Sub ShowDownloadProgress(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
 
-        Dim numerador As Double = CDbl(Double.Parse(e.BytesReceived.ToString()))
-        Dim denominador As Double = CDbl(Double.Parse(e.TotalBytesToReceive.ToString()))
-        Dim porcentaje As String = Int(numerador / denominador * 100) & " %"
+        Dim numerador As Double = e.BytesReceived
+        Dim denominador As Double = e.TotalBytesToReceive
         lblPatch.Text = "..." + TEMP_ARCHIVE
         lblPorcentaje.Text = e.ProgressPercentage & "%"
         lblBytes.Text = "(" & File_SizeDownloaded(numerador) & "/" & File_SizeDownloaded(denominador) & ")"
@@ -76,7 +75,7 @@ Public Class FrmInitial
                 Case 1024 To (1048576 - 1)
                     File_SizeDownloaded = FormatNumber(Bytes / 1024, 2) & " KB"                 'Check for KiloBytes
                 Case 0 To (1024 - 1)
-                    File_SizeDownloaded = CStr(FormatNumber(Bytes, 2)) & " bytes"                 'Bytes
+                    File_SizeDownloaded = FormatNumber(Bytes, 2) & " bytes"                 'Bytes
                 Case Else
                     Return Nothing
             End Select
@@ -162,8 +161,7 @@ Public Class FrmInitial
                     Application.DoEvents()
                 End While
                 If DownloadingExito AndAlso Check_Archive_MD5(Application.StartupPath & "\" & item.Filename, item.MD5) Then
-                    Dim str_linea As String = item.Filename & "|" & item.MD5
-                    UpdateOrAddMD5(md5List, item.Filename, str_linea)
+                    UpdateOrAddMD5(md5List, item.Filename, item.Filename & "|" & item.MD5)
                 End If
             Next
 
@@ -179,8 +177,7 @@ Public Class FrmInitial
                 If DownloadingExito Then Check_Archive_MD5(PATH_ARCHIVE_EXE, serverMD5List.Find(Function(item) item.Filename = ARCHIVE_EXE).MD5)
             End If
 
-            Dim updatedMD5Data() As String = md5List.ToArray()
-            File.WriteAllLines(Application.StartupPath & "\" & AG_PATH_MD5, updatedMD5Data)
+            File.WriteAllLines(Application.StartupPath & "\" & AG_PATH_MD5, md5List)
             File.WriteAllText(Application.StartupPath & WEB_DG_VERSION, VersionDG_Web)
             Call Shell(PATH_ARCHIVE_EXE, vbNormalFocus)
         Catch ex As IOException
@@ -238,7 +235,7 @@ Public Class FrmInitial
 
     Function Load_Value_Web(URL As String) As String
         Dim oData As Stream
-        ServicePointManager.SecurityProtocol = (SecurityProtocolType.Tls12)
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim oClient As New WebClient()
         Try
 

@@ -4,7 +4,7 @@ Imports System.Net
 Public Class FrmInitial
 #Region "Declare"
 
-    Private Downloading As Boolean
+    Private DownloadFinished As Boolean
     Private DownloadingExito As Boolean
     Private TEMP_ARCHIVE As String
 
@@ -37,10 +37,10 @@ Public Class FrmInitial
 
             Using webClient As WebClient = CType(sender, WebClient)
                 If Not e.Cancelled AndAlso e.Error Is Nothing Then
-                    Downloading = True
+                    DownloadFinished = True
                     DownloadingExito = True
                 Else
-                    Downloading = True
+                    DownloadFinished = True
                     DownloadingExito = False
                     lblPatch.Text = "Error descarga " + TEMP_ARCHIVE
                     Log("OnDownloadComplete:: " + e.Error.ToString() + " in " + TEMP_ARCHIVE, PATH_ARCHIVE_LOG_ERROR)
@@ -156,8 +156,8 @@ Public Class FrmInitial
                 End If
                 File_Download(WEB_URL & item.Filename, Application.StartupPath & "\" & item.Filename)
                 TEMP_ARCHIVE = item.Filename
-                Downloading = False
-                While Not Downloading
+                DownloadFinished = False
+                While Not DownloadFinished
                     Application.DoEvents()
                 End While
                 If DownloadingExito AndAlso Check_Archive_MD5(Application.StartupPath & "\" & item.Filename, item.MD5) Then
@@ -170,8 +170,8 @@ Public Class FrmInitial
                 lblPatch.Text = "ERROR 'Dorteto Game.exe'. Intentando descargar de nuevo."
                 TEMP_ARCHIVE = ARCHIVE_EXE
                 File_Download(WEB_URL & TEMP_ARCHIVE, PATH_ARCHIVE_EXE)
-                Downloading = False
-                While Not Downloading
+                DownloadFinished = False
+                While Not DownloadFinished
                     Application.DoEvents()
                 End While
                 If DownloadingExito Then Check_Archive_MD5(PATH_ARCHIVE_EXE, serverMD5List.Find(Function(item) item.Filename = ARCHIVE_EXE).MD5)

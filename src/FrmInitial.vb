@@ -137,14 +137,14 @@ Public Class FrmInitial
 
             Dim filesToUpdate As New List(Of FileHash)
 
-            ' Verifica las líneas del servidor que no están en nuestro archivo md5.txt
+            ' Verifica las líneas del servidor que no están en nuestro archivo DG.txt
             For Each item In serverMD5List
                 If Not md5List.Contains(item.Filename & "|" & item.MD5) Then
                     filesToUpdate.Add(item)
                 End If
             Next
 
-            ' Descarga los archivos que no están en nuestro archivo md5.txt
+            ' Descarga los archivos que no están en nuestro archivo DG.txt
             For Each item In filesToUpdate
                 If Not IsInsideStartupPath(item.Filename) Then
                     Log("UpdateLauncher:: Ruta no valida " + item.Filename, PATH_ARCHIVE_LOG_ERROR)
